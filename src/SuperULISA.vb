@@ -60,6 +60,35 @@ Public Class SuperULISA
             WriteTXTErrorFile("Error on '" + System.Reflection.MethodBase.GetCurrentMethod().Name + "': " + ex.ToString + strWatcher)
         End Try
     End Sub
+    Public Sub StartExecution()
+        Dim strProcedure As String = ""
+        Try
+            InitializeVariables()
+            BackupLogFiles()
+            WriteConfiguration()
+            ScriptStartup()
+            InComingFiles()
+            PosUpdates()
+            If iExportBidi = 1 Then
+                BidirectionalFiles()
+            End If
+            AddHandler TimerGetData.Elapsed, AddressOf TimerGetDataElapsed
+            TimerGetData.Interval = strIntervalGetData
+            TimerGetData.Enabled = (iGetData = 1)
+            AddHandler TimerForceExecution.Elapsed, AddressOf TimerForceExecutionElapse
+            TimerForceExecution.Interval = strIntervalForceExecution
+            TimerForceExecution.Enabled = True
+            AddHandler TimerBiDirectional.Elapsed, AddressOf TimerBiDirectionalElapsed
+            TimerBiDirectional.Interval = strIntervalForceExecution
+            TimerBiDirectional.Enabled = (iExportBidi = 1)
+            ProcessFiles("Incoming")
+            If iDebug = 1 Then
+                WriteTXTDebugFile("Debug: Executed procedure '" + System.Reflection.MethodBase.GetCurrentMethod().Name + "'" + strProcedure)
+            End If
+        Catch ex As Exception
+            WriteTXTErrorFile("Error on '" + System.Reflection.MethodBase.GetCurrentMethod().Name + "': " + ex.ToString + strProcedure)
+        End Try
+    End Sub
     Public Sub StopExecution()
         Dim strProcedure As String = ""
         Try
