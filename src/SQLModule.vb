@@ -661,6 +661,19 @@ Module SQLModule
 
         Try
 
+            OpenConnection()
+
+            myCmd = New SqlCommand("INSERT INTO LISMessages (Message, MessageType, FileName, Path) VALUES (@Message, @MessageType, @FileName, @Path)", myConn)
+
+            myCmd.Parameters.AddWithValue("@Message", strMessage)
+            myCmd.Parameters.AddWithValue("@MessageType", strMessageType)
+            myCmd.Parameters.AddWithValue("@FileName", strFileName)
+            myCmd.Parameters.AddWithValue("@Path", strPath)
+
+            myCmd.ExecuteNonQuery()
+
+            CloseConnection()
+
             If (iDebug = 1) Then
                 WriteTXTDebugFile("Debug: Executed procedure '" & Reflection.MethodBase.GetCurrentMethod.Name & "'" & strDebugInfo)
             End If
