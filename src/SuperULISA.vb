@@ -390,7 +390,7 @@ Public Class SuperULISA
             WriteTXTDebugFile("==========================================================")
             WriteTXTDebugFile("Processing incoming file " + strFilePath)
             'Caso uk, muda o nome do fichero de input para Input-Original-DataHora do original
-            strFileToMove = Replace(UCase(strFile), UCase("." + strExtension), "") + "-" + Now.ToString("yyyyMMddhhmmss") + "." + strExtension
+            strFileToMove = Replace(UCase(strFile), UCase(strExtension), "") + "-" + Now.ToString("yyyyMMddhhmmss") + strExtension
             If Not IO.Directory.Exists(strIncomingOriginalPath) Then
                 IO.Directory.CreateDirectory(strIncomingOriginalPath)
             End If
@@ -406,15 +406,15 @@ Public Class SuperULISA
             'Preprocessing
             If iPreProcess = 1 Then
                 'Preprocessing da informação e alteração da extensão .tmp
-                strFileProcessed = "processed-" + Replace(UCase(strFile), strExtension, ".tmp")
+                strFileProcessed = "processed-" + Replace(UCase(strFile), UCase(strExtension), ".tmp")
                 ' The script receives the folder, the original name, the .tmp name and the
                 ' destination folder. strFileProcessed is reassigned right after, so the name
                 ' handed to the script is not used again here.
                 ExecuteScript(strSuperULISAPath + strSuperULISAScriptFile, "Preprocess """ + strPath + """ """ + strFile + """ """ + strFileProcessed + """ """ + strDestinationFolder + """")
                 'Copy do ficheiro processado para outro nome
-                strFileProcessed = "processed-" + Replace(UCase(strFile), UCase("." + strExtension), "") + "-" + Now.ToString("yyyyMMddhhmmss") + "." + strExtension
+                strFileProcessed = "processed-" + Replace(UCase(strFile), UCase(strExtension), "") + "-" + Now.ToString("yyyyMMddhhmmss") + strExtension
             Else
-                strFileProcessed = Replace(UCase(strFile), UCase("." + strExtension), "") + "-" + Now.ToString("yyyyMMddhhmmss") + "." + strExtension
+                strFileProcessed = Replace(UCase(strFile), UCase(strExtension), "") + "-" + Now.ToString("yyyyMMddhhmmss") + strExtension
             End If
 
             'Copy do ficheiro de input original para um ficheiro sem ser preprocessed
