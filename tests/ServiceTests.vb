@@ -1,0 +1,134 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' The folder jobs of the service, run through SuperULISA as OnStart and OnStop join it, with files
+''' dropped into the configured folders.
+''' </summary>
+<Collection("Service")>
+Public Class ServiceTests
+
+    ReadOnly Service As ServiceFixture
+    ReadOnly Root As String
+
+    Public Sub New(ByVal fixture As ServiceFixture)
+        Service = fixture
+        Root = fixture.Root
+    End Sub
+
+    <Fact>
+    Public Sub StartWritesTheConfigurationAndCallsTheStartupScript()
+        Service.Configure()
+        Service.Start()
+        Dim strLog As String = Service.DebugLog()
+        Assert.Contains("Super Ulisa Configurations", strLog)
+        Assert.Contains("Read incoming files (xml extension) from " & Root & "Incoming/", strLog)
+        Assert.Contains("Export bidirectional files to " & Root & "ToLIS/", strLog)
+        Assert.Contains("Bidirectional Active set as 1", strLog)
+        Assert.Contains(vbTab & "Startup" & vbTab & Root & "Incoming/" & vbTab & Root & "ToLink/" & vbTab & Root & "FromLink/" & vbTab & vbTab, Service.ScriptLog())
+    End Sub
+
+    <Fact>
+    Public Sub StopCallsTheStopScriptAndLogsIt()
+        Service.Configure()
+        Service.Start()
+        Service.Stop()
+        Assert.Contains(vbTab & "Stop" & vbTab & Root & "Incoming/", Service.ScriptLog())
+        Assert.Contains("Stopped execution", Service.DebugLog())
+    End Sub
+
+    <Fact>
+    Public Sub IncomingFileIsArchivedForwardedAndRemoved()
+        Service.Configure()
+        Service.Start()
+        Service.Drop("Incoming", "m0001.xml", "<ulisa/>")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("ToLink").Length = 1))
+        Assert.Matches("^M0001-\d{14}\.xml$", Service.Files("ToLink")(0))
+        Assert.Matches("^M0001-\d{14}\.xml$", Assert.Single(Service.Files("Incoming/Original")))
+        Assert.Empty(Service.Files("Incoming"))
+    End Sub
+
+    <Fact>
+    Public Sub PreprocessedIncomingFileKeepsOneExtension()
+        Service.Configure("preprocess=1")
+        Service.Start()
+        Service.Drop("Incoming", "m0001.xml", "<ulisa/>")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("ToLink").Length = 1))
+        Assert.Matches("^processed-M0001-\d{14}\.xml$", Service.Files("ToLink")(0))
+        Assert.Equal(Service.Files("ToLink"), Service.Files("Incoming/PRC"))
+        Assert.Contains(vbTab & "Preprocess" & vbTab & Root & "Incoming/" & vbTab & "m0001.xml" & vbTab & "processed-M0001.tmp" & vbTab & Root & "ToLink/", Service.ScriptLog())
+    End Sub
+
+    <Fact>
+    Public Sub BidiFileIsArchivedAndWrittenToTheLISFolder()
+        Service.Configure()
+        Service.Start()
+        Service.Drop("FromLink", "a0001.xml", "<ulisa/>")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("ToLIS").Length = 1))
+        Assert.Matches("^A0001-\d{14}\.xml$", Service.Files("ToLIS")(0))
+        Assert.Equal(Service.Files("ToLIS"), Service.Files("FromLink/Original"))
+        Assert.Empty(Service.Files("FromLink"))
+    End Sub
+
+    <Fact>
+    Public Sub PreprocessedBidiFileGoesThroughPRCAndFinishedSlideStaysBack()
+        Service.Configure("preprocessbidifile=1")
+        Service.Start()
+        Service.Drop("FromLink", "b0001.xml", "<ulisa/>")
+        Service.Drop("FromLink", "c0001.xml", "<ulisa><status value=""staining_finished""/></ulisa>")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("FromLink/Original").Length = 2 And Service.Files("FromLink").Length = 0))
+        Assert.Contains(vbTab & "ProcessBidiFile" & vbTab & Root & "FromLink/" & vbTab & "b0001.xml", Service.ScriptLog())
+        Assert.Matches("^processed-B0001-\d{14}\.xml$", Assert.Single(Service.Files("FromLink/PRC"), Function(f) f.Contains("B0001")))
+        Assert.Matches("^B0001-\d{14}\.xml$", Assert.Single(Service.Files("ToLIS")))
+    End Sub
+
+    <Fact>
+    Public Sub PassWithGetDataCallsTheGetDataScript()
+        Service.Configure("getdata=1")
+        Service.Start()
+        Service.Drop("Incoming", "m0001.xml", "<ulisa/>")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.ScriptLog().Contains("GetData")))
+        Assert.Contains(vbTab & "GetData" & vbTab & Root & "Incoming/" & vbTab & Root & "ToLink/" & vbTab & Root & "FromLink/" & vbTab & vbTab, Service.ScriptLog())
+    End Sub
+
+    ''' <summary>
+    ''' The incoming folder is made anew after the start, so the watcher of the old one misses the
+    ''' file put into it: only the pass that the deletion starts finds it.
+    ''' </summary>
+    <Fact>
+    Public Sub DeletionInTheDestinationFolderStartsAPass()
+        Service.Configure("usetpid=1", "debug=1")
+        File.WriteAllText(Root & "ToTPID/D0001.xml", "<ulisa/>")
+        Service.Start()
+        Directory.Delete(Root & "Incoming", True)
+        Directory.CreateDirectory(Root & "Incoming")
+        Service.Drop("Incoming", "m0001.xml", "<ulisa/>")
+        Threading.Thread.Sleep(1000)
+        Assert.Single(Service.Files("Incoming"))
+        File.Delete(Root & "ToTPID/D0001.xml")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.DebugLog().Contains("Debug: Executed procedure 'logFileImported'")))
+        Assert.Contains("Debug: Executed procedure 'ProcessPendingIncomingFiles' using strPath '" & Root & "Incoming/'", Service.DebugLog())
+        Assert.Empty(Service.Files("Incoming"))
+    End Sub
+
+    <Fact>
+    Public Sub FailureIsLoggedAndReportedOnce()
+        Service.Configure("dakolinktopath=" & Root & "Missing/")
+        Service.Start()
+        Dim strErrors As String = ServiceFixture.ReadText(Service.ServicePath & "SuperULISAError.log")
+        Assert.Single(Text.RegularExpressions.Regex.Matches(strErrors, "Error on '"))
+        Assert.Contains("Error on 'PosUpdates'", strErrors)
+        Dim strScriptLog As String = Service.ScriptLog()
+        Assert.Single(Text.RegularExpressions.Regex.Matches(strScriptLog, "SuperULISAServiceError"))
+        Assert.Contains("SuperULISAServiceError" & vbTab & "Error on 'PosUpdates'", strScriptLog)
+    End Sub
+
+    <Fact>
+    Public Sub DebugModeWritesTraceLinesAndStillCallsScripts()
+        Service.Configure("debug=1")
+        Service.Start()
+        Assert.Contains("Debug: Executed procedure 'ScriptStartup'", Service.DebugLog())
+        Assert.Contains(vbTab & "Startup" & vbTab & Root & "Incoming/", Service.ScriptLog())
+    End Sub
+
+End Class
