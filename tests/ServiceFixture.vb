@@ -56,8 +56,9 @@ Public Class ServiceFixture
     End Function
 
     ''' <summary>
-    ''' Stops the service of an earlier test, empties the folders and logs and writes the settings file: the plain settings of the README,
-    ''' with the folders under Root and the given "name=value" changes.
+    ''' Stops the service of an earlier test, empties the folders and logs, and writes the settings
+    ''' file: the plain settings of the README, with the folders under Root and the given
+    ''' "name=value" changes.
     ''' </summary>
     Public Sub Configure(ParamArray settings() As String)
         [Stop]()
@@ -115,10 +116,14 @@ Public Class ServiceFixture
     End Function
 
     ''' <summary>
-    ''' A text file's content, or "" when it does not exist.
+    ''' A text file's content, or "" when it does not exist. It is read without keeping the service
+    ''' from writing it at the same time.
     ''' </summary>
     Public Shared Function ReadText(ByVal strFile As String) As String
-        Return If(File.Exists(strFile), File.ReadAllText(strFile), "")
+        If Not File.Exists(strFile) Then Return ""
+        Using reader As New StreamReader(New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return reader.ReadToEnd()
+        End Using
     End Function
 
     Public Function DebugLog() As String
