@@ -298,20 +298,19 @@ Module SqlServer
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Reads a parameter value of a type that the service sends: int, nvarchar, varchar (both also
+    ''' as max) or xml.
+    ''' </summary>
     Function ReadValue(ByVal r As BinaryReader) As Object
         Dim iType As Byte = r.ReadByte()
         Select Case iType
             Case &H26
                 r.ReadByte()
-                Select Case r.ReadByte()
-                    Case 0 : Return Nothing
-                    Case 1 : Return CInt(r.ReadByte())
-                    Case 2 : Return CInt(r.ReadInt16())
-                    Case 4 : Return r.ReadInt32()
-                    Case Else : Return r.ReadInt64()
-                End Select
-            Case &HE7, &HA7, &HEF, &HAF
-                Dim encoding As Encoding = If(iType = &HE7 Or iType = &HEF, Encoding.Unicode, Encoding.GetEncoding(1252))
+                If r.ReadByte() = 0 Then Return Nothing
+                Return r.ReadInt32()
+            Case &HE7, &HA7
+                Dim encoding As Encoding = If(iType = &HE7, Encoding.Unicode, Encoding.GetEncoding(1252))
                 Dim bMax As Boolean = r.ReadUInt16() = &HFFFF
                 r.ReadBytes(5)
                 If bMax Then Return ReadPlp(r, encoding)
