@@ -209,9 +209,11 @@ Module SqlServer
     ''' changed rows.
     ''' </summary>
     Sub RunSql(ByVal conn As SqliteConnection, ByVal strSQL As String, ByVal p As Dictionary(Of String, Object), ByVal w As BinaryWriter, ByVal iToken As Byte)
+        ' A count inside a procedure call (DONEINPROC) says that more follows.
+        Dim iStatus As Integer = If(iToken = &HFF, &H11, &H10)
         Using reader As SqliteDataReader = Command(conn, strSQL, p).ExecuteReader()
             If reader.FieldCount = 0 Then
-                WriteDone(w, iToken, If(iToken = &HFF, &H11, &H10), 0, reader.RecordsAffected)
+                WriteDone(w, iToken, iStatus, 0, reader.RecordsAffected)
                 Exit Sub
             End If
             w.Write(CByte(&H81))
@@ -230,7 +232,7 @@ Module SqlServer
                 Next
                 iRows += 1
             End While
-            WriteDone(w, iToken, If(iToken = &HFF, &H11, &H10), &HC1, iRows)
+            WriteDone(w, iToken, iStatus, &HC1, iRows)
         End Using
     End Sub
 
