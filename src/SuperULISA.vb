@@ -680,45 +680,47 @@ Public Class SuperULISA
     Private Sub ProcessFiles(ByVal strType As String)
         Dim strProcedure As String = ""
         Try
-            'Parar a monitorização ao encontrar ficheiros
-            StopWatchFolders()
-            ' The loop ends only when the incoming folder holds no *.strFileExtension file and the
-            ' bidi folder holds no *.xml file. A nonzero bidi count alone keeps it running, so
-            ' each pass must remove every matching file. With iExportBidi = 0, nothing here
-            ' removes .xml files from strBiDiPath. If either folder is missing, GetFiles throws,
-            ' and the catch below then skips StartWatchFolders.
-            Do While My.Computer.FileSystem.GetFiles(strIncomingPath, FileIO.SearchOption.SearchTopLevelOnly, "*." + strFileExtension).Count > 0 Or My.Computer.FileSystem.GetFiles(strBiDiPath, FileIO.SearchOption.SearchTopLevelOnly, "*.xml").Count
-                If strType = "Incoming" Then
-                    ' The ProcessFiles loop does not count .UPD files. These updates run only on a
-                    ' pass started by pending incoming or bidi files.
-                    If iSuperULISAAddRecord = 0 Then
-                        ProcessPendingPosUpdateFiles(strSQLUpdatePath)
+            SyncLock Me
+                'Parar a monitorização ao encontrar ficheiros
+                StopWatchFolders()
+                ' The loop ends only when the incoming folder holds no *.strFileExtension file and the
+                ' bidi folder holds no *.xml file. A nonzero bidi count alone keeps it running, so
+                ' each pass must remove every matching file. With iExportBidi = 0, nothing here
+                ' removes .xml files from strBiDiPath. If either folder is missing, GetFiles throws,
+                ' and the catch below then skips StartWatchFolders.
+                Do While My.Computer.FileSystem.GetFiles(strIncomingPath, FileIO.SearchOption.SearchTopLevelOnly, "*." + strFileExtension).Count > 0 Or My.Computer.FileSystem.GetFiles(strBiDiPath, FileIO.SearchOption.SearchTopLevelOnly, "*.xml").Count
+                    If strType = "Incoming" Then
+                        ' The ProcessFiles loop does not count .UPD files. These updates run only on a
+                        ' pass started by pending incoming or bidi files.
+                        If iSuperULISAAddRecord = 0 Then
+                            ProcessPendingPosUpdateFiles(strSQLUpdatePath)
+                        End If
+                        ProcessPendingIncomingFiles(strIncomingPath)
+                        If iExportBidi = 1 Then
+                            ProcessPendingBidiFiles(strBiDiPath)
+                        End If
+                        If iGetData = 1 Then
+                            ScriptGetData()
+                        End If
+                    Else
+                        If iExportBidi = 1 Then
+                            ProcessPendingBidiFiles(strBiDiPath)
+                        End If
+                        If iSuperULISAAddRecord = 0 Then
+                            ProcessPendingPosUpdateFiles(strSQLUpdatePath)
+                        End If
+                        ProcessPendingIncomingFiles(strIncomingPath)
+                        If iGetData = 1 Then
+                            ScriptGetData()
+                        End If
                     End If
-                    ProcessPendingIncomingFiles(strIncomingPath)
-                    If iExportBidi = 1 Then
-                        ProcessPendingBidiFiles(strBiDiPath)
-                    End If
-                    If iGetData = 1 Then
-                        ScriptGetData()
-                    End If
-                Else
-                    If iExportBidi = 1 Then
-                        ProcessPendingBidiFiles(strBiDiPath)
-                    End If
-                    If iSuperULISAAddRecord = 0 Then
-                        ProcessPendingPosUpdateFiles(strSQLUpdatePath)
-                    End If
-                    ProcessPendingIncomingFiles(strIncomingPath)
-                    If iGetData = 1 Then
-                        ScriptGetData()
-                    End If
-                End If
-            Loop
-            ' This is reached only when the loop ends without an exception. After a logged error,
-            ' this method does not turn the watchers and the two timers back on. Stopping and
-            ' starting a System.Timers.Timer restarts its interval, so each pass pushes the next
-            ' GetData and force-execution tick a full interval away.
-            StartWatchFolders()
+                Loop
+                ' This is reached only when the loop ends without an exception. After a logged error,
+                ' this method does not turn the watchers and the two timers back on. Stopping and
+                ' starting a System.Timers.Timer restarts its interval, so each pass pushes the next
+                ' GetData and force-execution tick a full interval away.
+                StartWatchFolders()
+            End SyncLock
         Catch ex As Exception
             WriteTXTErrorFile("Error on '" + System.Reflection.MethodBase.GetCurrentMethod().Name + "': " + ex.ToString + strProcedure)
         End Try

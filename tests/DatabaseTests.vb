@@ -58,6 +58,32 @@ Public Class DatabaseTests
         Assert.Empty(Service.Files("Incoming/Errors"))
     End Sub
 
+    ''' <summary>
+    ''' Each file raises an event of its own, handled on a pool thread of its own, so the passes
+    ''' that they start must not overlap. The service runs in a process of its own, as the README
+    ''' starts it, and the files are moved in with one mv.
+    ''' </summary>
+    <Fact>
+    Public Sub MessagesDroppedAtOnceAreAllImported()
+        Service.Configure("usetpid=1", "debug=1")
+        Dim host As Process = Process.Start("mono-service", "--debug -d:'" & Root & "' -l:'" & Root & "SuperULISAService.lock' '" & Service.ServicePath & "SuperULISAService.exe'")
+        Try
+            Assert.True(ServiceFixture.WaitFor(Function() Service.DebugLog().Contains("Debug: Executed procedure 'StartExecution'")))
+            Dim strFiles As String = ""
+            For i As Integer = 0 To 9
+                File.WriteAllText(Root & "m000" & i & ".xml", "<ulisa><add><case caseid=""C" & i & """><patientid>0</patientid></case></add></ulisa>")
+                strFiles &= "'" & Root & "m000" & i & ".xml' "
+            Next
+            Process.Start("mv", strFiles & "'" & Root & "Incoming/'").WaitForExit()
+            Assert.True(ServiceFixture.WaitFor(Function() Service.Files("Incoming").Length = 0 And Service.Sql("SELECT MessageID FROM LISMessages").Count = 10))
+            Assert.Equal(10, Service.Sql("SELECT CaseCode FROM Cases").Count)
+            Assert.Equal("", ServiceFixture.ReadText(Service.ServicePath & "SuperULISAError.log"))
+        Finally
+            Process.Start("kill", "-TERM " & host.Id).WaitForExit()
+            host.WaitForExit()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub GetListWritesTheListFileToTheLISFolder()
         Service.Configure("usetpid=1")
