@@ -101,9 +101,8 @@ Module Utils
         Dim aStream As StreamWriter
         strFileLine = ""
 
-        ' With Append False, an existing file is replaced. A failure while opening the file is not
-        ' caught here and reaches the caller. Failures while writing are swallowed after the
-        ' stream is closed.
+        ' With Append False, an existing file is replaced. A failure while opening or writing the
+        ' file reaches the caller; the stream is closed first.
         aStream = New StreamWriter(strPath & strFile, Append, System.Text.Encoding.Default)
         Try
             For iCount = 0 To arrText.Count - 1
@@ -122,6 +121,7 @@ Module Utils
                 aStream.Dispose()
                 aStream = Nothing
             End If
+            Throw
 
         End Try
 
@@ -166,11 +166,12 @@ Module Utils
             arrData.Add(Now() & vbTab & strMessage)
             ' After the error log line, the message also goes to the alert script as one
             ' double-quoted argument. Inner double quotes become single quotes so the argument is
-            ' not split.
+            ' not split. A failure to start the script is only logged, since reporting it would
+            ' start the script again.
             WriteTXTFile(strSuperULISAPath, "SuperULISAError.log", arrData, True)
 
             'Executes script file 
-            Utils.ExecuteScript(strSuperULISAPath & strSuperULISAScriptFile, "SuperULISAServiceError " & Chr(34) & Replace(CStr(strMessage), Chr(34), "'") & Chr(34))
+            If InStr(strMessage, "Error on 'ExecuteScript'") = 0 Then Utils.ExecuteScript(strSuperULISAPath & strSuperULISAScriptFile, "SuperULISAServiceError " & Chr(34) & Replace(CStr(strMessage), Chr(34), "'") & Chr(34))
 
         Catch et As Exception
 
@@ -325,7 +326,7 @@ Module Utils
             strTempProcess = Environment.SystemDirectory & "\WScript.exe " & strScriptFile
 
             'Start wscript process
-            oProcUpdate.StartInfo.Arguments = strScriptFile & " " & strParameters
+            oProcUpdate.StartInfo.Arguments = Chr(34) & strScriptFile & Chr(34) & " " & strParameters
             oProcUpdate.StartInfo.FileName = Environment.SystemDirectory & "\WScript.exe "
 
             'Hides window
@@ -350,6 +351,7 @@ Module Utils
             ' There is no timeout. The caller, including every error report, waits until the
             ' script ends.
             oProcUpdate.WaitForExit()
+            oProcUpdate.Close()
 
             If iDebug = 1 Then WriteTXTDebugFile("Debug: Executed procedure '" & System.Reflection.MethodBase.GetCurrentMethod().Name & "'" & strProcessInfo)
         Catch ex As Exception
@@ -472,13 +474,13 @@ Module Utils
         Try
             Dim iI As Object
             Dim iJ As Object
-            iI = 27
-            ' Codes use 64 as the offset to "A". 1 gives "A", 26 gives "Z", 27 gives "AA", and 28
-            ' gives "AB".
-            iJ = Int(iSeqID / iI)
+            iI = 26
+            ' Codes use 64 as the offset to "A". 1 gives "A", 26 gives "Z", 27 gives "AA", 52
+            ' gives "AZ", and 53 gives "BA".
+            iJ = Int((iSeqID - 1) / iI)
 
             If (iJ > 0) Then
-                ConvertToString = Chr(iJ + 64) & Chr((iSeqID - ((iI - 1) * iJ)) + 64)
+                ConvertToString = Chr(iJ + 64) & Chr((iSeqID - (iI * iJ)) + 64)
             Else
                 ConvertToString = Chr(iSeqID + 64)
             End If
@@ -532,9 +534,10 @@ Module Utils
             If iDebug = 1 Then WriteTXTDebugFile("File '" & strPath & strFile & "' is not being used by another process")
 
         Catch e As Exception
-            ' This line is written even when debug is off. Any failure, including a missing file,
-            ' is treated as a lock: the method sleeps 2 seconds and calls itself, retrying until
-            ' the open succeeds.
+            ' A missing file has nothing to wait for. Any other failure is treated as a lock: this
+            ' line is written even when debug is off, and the method sleeps 2 seconds and calls
+            ' itself, retrying until the open succeeds.
+            If Not File.Exists(strPath & strFile) Then Exit Sub
             WriteTXTDebugFile("File '" & strPath & strFile & "' is being used by another process (wait 2 seconds before try again)")
             Threading.Thread.Sleep(2000)
             WaitFileBeUnlocked(strPath, strFile)

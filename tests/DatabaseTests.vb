@@ -66,7 +66,7 @@ Public Class DatabaseTests
     <Fact>
     Public Sub MessagesDroppedAtOnceAreAllImported()
         Service.Configure("usetpid=1", "debug=1")
-        Dim host As Process = Process.Start("mono-service", "--debug -d:'" & Root & "' -l:'" & Root & "SuperULISAService.lock' '" & Service.ServicePath & "SuperULISAService.exe'")
+        Dim host As Process = Service.StartHost(Environment.GetEnvironmentVariable("PATH"))
         Try
             Assert.True(ServiceFixture.WaitFor(Function() Service.DebugLog().Contains("Debug: Executed procedure 'StartExecution'")))
             Dim strFiles As String = ""
@@ -79,8 +79,7 @@ Public Class DatabaseTests
             Assert.Equal(10, Service.Sql("SELECT CaseCode FROM Cases").Count)
             Assert.Equal("", ServiceFixture.ReadText(Service.ServicePath & "SuperULISAError.log"))
         Finally
-            Process.Start("kill", "-TERM " & host.Id).WaitForExit()
-            host.WaitForExit()
+            ServiceFixture.StopHost(host)
         End Try
     End Sub
 

@@ -104,6 +104,26 @@ Public Class ServiceFixture
     End Sub
 
     ''' <summary>
+    ''' Starts the service in a process of its own, as the README's start command does, with the
+    ''' given PATH, and waits for the end of its configuration block.
+    ''' </summary>
+    Public Function StartHost(ByVal strPath As String) As Process
+        Dim info As New ProcessStartInfo("mono-service", "--debug -d:'" & Root & "' -l:'" & Root & "SuperULISAService.lock' '" & ServicePath & "SuperULISAService.exe'")
+        info.UseShellExecute = False
+        info.EnvironmentVariables("PATH") = strPath
+        StartHost = Process.Start(info)
+        Assert.True(WaitFor(Function() DebugLog().Contains("Filters")))
+    End Function
+
+    ''' <summary>
+    ''' Stops a service started by StartHost, as the README stops it.
+    ''' </summary>
+    Public Shared Sub StopHost(ByVal host As Process)
+        Process.Start("kill", "-TERM " & host.Id).WaitForExit()
+        host.WaitForExit()
+    End Sub
+
+    ''' <summary>
     ''' Waits up to 15 seconds for a condition.
     ''' </summary>
     Public Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean

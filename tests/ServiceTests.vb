@@ -18,14 +18,14 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub StartWritesTheConfigurationAndCallsTheStartupScript()
-        Service.Configure()
+        Service.Configure("scriptfilename=Super ULISA.vbs")
         Service.Start()
         Dim strLog As String = Service.DebugLog()
         Assert.Contains("Super Ulisa Configurations", strLog)
         Assert.Contains("Read incoming files (xml extension) from " & Root & "Incoming/", strLog)
         Assert.Contains("Export bidirectional files to " & Root & "ToLIS/", strLog)
         Assert.Contains("Bidirectional Active set as 1", strLog)
-        Assert.Contains(vbTab & "Startup" & vbTab & Root & "Incoming/" & vbTab & Root & "ToLink/" & vbTab & Root & "FromLink/" & vbTab & vbTab, Service.ScriptLog())
+        Assert.Contains("\Super ULISA.vbs" & vbTab & "Startup" & vbTab & Root & "Incoming/" & vbTab & Root & "ToLink/" & vbTab & Root & "FromLink/" & vbTab & vbTab, Service.ScriptLog())
     End Sub
 
     <Fact>
@@ -121,6 +121,24 @@ Public Class ServiceTests
         Dim strScriptLog As String = Service.ScriptLog()
         Assert.Single(Text.RegularExpressions.Regex.Matches(strScriptLog, "SuperULISAServiceError"))
         Assert.Contains("SuperULISAServiceError" & vbTab & "Error on 'PosUpdates'", strScriptLog)
+    End Sub
+
+    ''' <summary>
+    ''' Without the script host, its failure is logged once and not reported through it again. The
+    ''' service runs in a process of its own, with the stand-in's folder left off its PATH.
+    ''' </summary>
+    <Fact>
+    Public Sub FailureToStartTheScriptHostIsLoggedOnce()
+        Service.Configure()
+        Dim host As Process = Service.StartHost(Environment.GetEnvironmentVariable("PATH").Replace(Root & "bin:", ""))
+        Try
+            Dim strErrorLog As String = Service.ServicePath & "SuperULISAError.log"
+            Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.ReadText(strErrorLog).Contains("Error on 'ExecuteScript'")))
+            Threading.Thread.Sleep(1000)
+            Assert.Single(Text.RegularExpressions.Regex.Matches(ServiceFixture.ReadText(strErrorLog), "Error on '"))
+        Finally
+            ServiceFixture.StopHost(host)
+        End Try
     End Sub
 
     <Fact>
