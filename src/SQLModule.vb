@@ -19,26 +19,28 @@ Module SQLModule
     ''' </summary>
     Private Sub OpenConnection()
         Dim strDebugInfo As String = ""
-        Try
-            ' Closing first means the module holds at most one connection, because every method
-            ' reuses the same myConn field.
-            CloseConnection()
-            myConn = New SqlConnection("Initial Catalog=" & strDatabaseName & ";" & _
-                                       "Data Source=" & strServerName & ";" & _
-                                       "User ID=" & strUserName & ";" & _
-                                       "Password=" & strPassword & ";")
-            myConn.Open()
-            If (iDebug = 1) Then
-                WriteTXTDebugFile("Debug: Executed procedure '" & Reflection.MethodBase.GetCurrentMethod.Name & "'" & strDebugInfo)
-            End If
-        Catch myException As Exception
-            WriteTXTErrorFile("Error on '" & Reflection.MethodBase.GetCurrentMethod.Name & "': " & myException.ToString & strDebugInfo)
-            WriteTXTDebugFile("Trying to re-open the connection after failure")
-            System.Threading.Thread.Sleep(2000)
-            ' On failure this waits two seconds and calls itself again with no retry limit, so a
-            ' caller does not get control back until the open succeeds.
-            OpenConnection()
-        End Try
+        ' On failure this waits two seconds and tries again with no retry limit, so a caller does
+        ' not get control back until the open succeeds.
+        Do
+            Try
+                ' Closing first means the module holds at most one connection, because every method
+                ' reuses the same myConn field.
+                CloseConnection()
+                myConn = New SqlConnection("Initial Catalog=" & strDatabaseName & ";" & _
+                                           "Data Source=" & strServerName & ";" & _
+                                           "User ID=" & strUserName & ";" & _
+                                           "Password=" & strPassword & ";")
+                myConn.Open()
+                If (iDebug = 1) Then
+                    WriteTXTDebugFile("Debug: Executed procedure '" & Reflection.MethodBase.GetCurrentMethod.Name & "'" & strDebugInfo)
+                End If
+                Exit Sub
+            Catch myException As Exception
+                WriteTXTErrorFile("Error on '" & Reflection.MethodBase.GetCurrentMethod.Name & "': " & myException.ToString & strDebugInfo)
+                WriteTXTDebugFile("Trying to re-open the connection after failure")
+                System.Threading.Thread.Sleep(2000)
+            End Try
+        Loop
     End Sub
 
     ''' <summary>
@@ -595,8 +597,8 @@ Module SQLModule
             ' Column order decides where each value goes: the LIS import directory goes to
             ' strToTPIDPath, the LIS export directory to strFromTPIDPath, the DL import directory
             ' to strFromDakoLinkPath and the DL export directory to strToDakoLinkPath. GetString
-            ' raises on a NULL column. The error is logged, and the paths assigned after that
-            ' column keep their old values.
+            ' raises on a NULL column. The error is logged, the connection is closed, and the
+            ' paths assigned after that column keep their old values.
             While myReader.Read()
                 strToTPIDPath = myReader.GetString(0)
                 strFromTPIDPath = myReader.GetString(1)
@@ -614,6 +616,7 @@ Module SQLModule
 
         Catch myException As Exception
             WriteTXTErrorFile("Error on '" & Reflection.MethodBase.GetCurrentMethod.Name & "': " & myException.ToString & strDebugInfo)
+            CloseConnection()
         End Try
 
     End Sub

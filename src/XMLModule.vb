@@ -658,6 +658,7 @@ Module XMLModule
                     strLISCode = ""
                     strComments = ""
                     iPrinted = 0
+                    strTPIDAdded = "0"
 
                     If Not objSpecimenNode.SelectSingleNode("shorttext") Is Nothing Then strShortText = objSpecimenNode.SelectSingleNode("shorttext").InnerText
                     If Not objSpecimenNode.SelectSingleNode("externalcode") Is Nothing Then strExternalCode = objSpecimenNode.SelectSingleNode("externalcode").InnerText
@@ -737,6 +738,7 @@ Module XMLModule
                     strLISCode = ""
                     strComments = ""
                     iPrinted = 0
+                    strTPIDAdded = "0"
 
                     If Not objBlockNode.SelectSingleNode("shorttext") Is Nothing Then strShortText = objBlockNode.SelectSingleNode("shorttext").InnerText
                     If Not objBlockNode.SelectSingleNode("externalcode") Is Nothing Then strExternalCode = objBlockNode.SelectSingleNode("externalcode").InnerText
@@ -820,6 +822,7 @@ Module XMLModule
                     strLISCode = ""
                     strComments = ""
                     iPrinted = 0
+                    strTPIDAdded = "0"
 
                     If Not objSlideNode.SelectSingleNode("shorttext") Is Nothing Then strShortText = objSlideNode.SelectSingleNode("shorttext").InnerText
                     If Not objSlideNode.SelectSingleNode("externalcode") Is Nothing Then strExternalCode = objSlideNode.SelectSingleNode("externalcode").InnerText
@@ -956,7 +959,7 @@ Module XMLModule
 
             Select Case UCase(objRootNode.Name)
                 Case UCase("specimens")
-                    arrItemXMLFields = Split("SpecimenShortText,SlideExternalCode,SpecimenLISCode,SpecimenComments", ",")
+                    arrItemXMLFields = Split("SpecimenShortText,SpecimenExternalCode,SpecimenLISCode,SpecimenComments", ",")
                     strItemTable = "specimen"
                 Case UCase("blocks")
                     arrItemXMLFields = Split("BlockShortText,BlockExternalCode,BlockLISCode,BlockComments", ",")

@@ -83,6 +83,24 @@ Public Class DatabaseTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Each item of a group gets its own tpidadded flag; an item without one gets 0.
+    ''' </summary>
+    <Fact>
+    Public Sub TPIDFlagIsReadForEachItem()
+        Service.Configure("usetpid=1")
+        Service.Start()
+        Dim strFlag As String = "<tpidadded>1</tpidadded>"
+        Import("<add><case caseid=""C1""/><specimens caseid=""C1""><specimen><specimenid>S1</specimenid><tissuetype>Skin</tissuetype>" & strFlag & "</specimen>" &
+               "<specimen><specimenid>S2</specimenid><tissuetype>Skin</tissuetype></specimen></specimens>" &
+               "<blocks caseid=""C1""><block><specimenid>S1</specimenid><blockid>B1</blockid>" & strFlag & "</block><block><specimenid>S1</specimenid><blockid>B2</blockid></block></blocks>" &
+               "<slides caseid=""C1""><slide><specimenid>S1</specimenid><blockid>B1</blockid><slideid>L1</slideid><protocol>HE</protocol>" & strFlag & "</slide>" &
+               "<slide><specimenid>S1</specimenid><blockid>B1</blockid><slideid>L2</slideid><protocol>HE</protocol></slide></slides></add>")
+        Assert.Equal({"S1|1", "S2|0"}, Service.Sql("SELECT SpecimenCode || '|' || TPIDAdded FROM Specimens ORDER BY SpecimenCode"))
+        Assert.Equal({"B1|1", "B2|0"}, Service.Sql("SELECT BlockCode || '|' || TPIDAdded FROM Blocks ORDER BY BlockCode"))
+        Assert.Equal({"L1|1", "L2|0"}, Service.Sql("SELECT SlideCode || '|' || TPIDAdded FROM Slides ORDER BY SlideCode"))
+    End Sub
+
     <Fact>
     Public Sub GetListWritesTheListFileToTheLISFolder()
         Service.Configure("usetpid=1")
