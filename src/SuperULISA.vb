@@ -9,6 +9,7 @@ Public Class SuperULISA
     Dim watchfolder As System.IO.FileSystemWatcher
     Dim watchfolderprocessed As System.IO.FileSystemWatcher
     Dim watchbidirectionalfolder As System.IO.FileSystemWatcher
+    Dim bStopped As Boolean
 
     Private Sub StopWatchFolders()
         Dim strWatcher As String = ""
@@ -93,7 +94,8 @@ Public Class SuperULISA
         Dim strProcedure As String = ""
         Try
             ' StopWatchFolders leaves TimerBiDirectional running, so it is switched off separately
-            ' here.
+            ' here. A pass that is still running sees bStopped and leaves the watchers off.
+            bStopped = True
             TimerBiDirectional.Enabled = False
             TimerGetData.Enabled = False
             StopWatchFolders()
@@ -580,10 +582,7 @@ Public Class SuperULISA
                 WriteTXTDebugFile("Start executing pending " + strNumberOfFiles + " incoming files on " + strPath)
                 For Each strFile In My.Computer.FileSystem.GetFiles(strPath)
                     strFile = My.Computer.FileSystem.GetFileInfo(strFile).Name
-                    ' Only the last four characters are compared, so only a three-character
-                    ' strFileExtension can match. With any other length, no file is processed and
-                    ' the ProcessFiles loop does not end.
-                    If Right(UCase(strFile), 4) = UCase("." + strFileExtension) Then
+                    If Right(UCase(strFile), Len(strFileExtension) + 1) = UCase("." + strFileExtension) Then
                         ' The path is rebuilt from strIncomingPath, not strPath. Every call shown
                         ' passes strIncomingPath, so the two agree.
                         ProcessIncomingFile(strIncomingPath + strFile)
@@ -683,43 +682,45 @@ Public Class SuperULISA
             SyncLock Me
                 'Parar a monitorização ao encontrar ficheiros
                 StopWatchFolders()
-                ' The loop ends only when the incoming folder holds no *.strFileExtension file and the
-                ' bidi folder holds no *.xml file. A nonzero bidi count alone keeps it running, so
-                ' each pass must remove every matching file. With iExportBidi = 0, nothing here
-                ' removes .xml files from strBiDiPath. If either folder is missing, GetFiles throws,
-                ' and the catch below then skips StartWatchFolders.
-                Do While My.Computer.FileSystem.GetFiles(strIncomingPath, FileIO.SearchOption.SearchTopLevelOnly, "*." + strFileExtension).Count > 0 Or My.Computer.FileSystem.GetFiles(strBiDiPath, FileIO.SearchOption.SearchTopLevelOnly, "*.xml").Count
-                    If strType = "Incoming" Then
-                        ' The ProcessFiles loop does not count .UPD files. These updates run only on a
-                        ' pass started by pending incoming or bidi files.
-                        If iSuperULISAAddRecord = 0 Then
-                            ProcessPendingPosUpdateFiles(strSQLUpdatePath)
+                ' The loop ends only when the incoming folder holds no *.strFileExtension file and, with
+                ' iExportBidi = 1, the bidi folder holds no *.xml file, so each pass must remove every
+                ' matching file. If either folder is missing, GetFiles throws and the error is logged
+                ' below.
+                Try
+                    Do While My.Computer.FileSystem.GetFiles(strIncomingPath, FileIO.SearchOption.SearchTopLevelOnly, "*." + strFileExtension).Count > 0 Or (iExportBidi = 1 AndAlso My.Computer.FileSystem.GetFiles(strBiDiPath, FileIO.SearchOption.SearchTopLevelOnly, "*.xml").Count)
+                        If strType = "Incoming" Then
+                            ' The ProcessFiles loop does not count .UPD files. These updates run only on a
+                            ' pass started by pending incoming or bidi files.
+                            If iSuperULISAAddRecord = 0 Then
+                                ProcessPendingPosUpdateFiles(strSQLUpdatePath)
+                            End If
+                            ProcessPendingIncomingFiles(strIncomingPath)
+                            If iExportBidi = 1 Then
+                                ProcessPendingBidiFiles(strBiDiPath)
+                            End If
+                            If iGetData = 1 Then
+                                ScriptGetData()
+                            End If
+                        Else
+                            If iExportBidi = 1 Then
+                                ProcessPendingBidiFiles(strBiDiPath)
+                            End If
+                            If iSuperULISAAddRecord = 0 Then
+                                ProcessPendingPosUpdateFiles(strSQLUpdatePath)
+                            End If
+                            ProcessPendingIncomingFiles(strIncomingPath)
+                            If iGetData = 1 Then
+                                ScriptGetData()
+                            End If
                         End If
-                        ProcessPendingIncomingFiles(strIncomingPath)
-                        If iExportBidi = 1 Then
-                            ProcessPendingBidiFiles(strBiDiPath)
-                        End If
-                        If iGetData = 1 Then
-                            ScriptGetData()
-                        End If
-                    Else
-                        If iExportBidi = 1 Then
-                            ProcessPendingBidiFiles(strBiDiPath)
-                        End If
-                        If iSuperULISAAddRecord = 0 Then
-                            ProcessPendingPosUpdateFiles(strSQLUpdatePath)
-                        End If
-                        ProcessPendingIncomingFiles(strIncomingPath)
-                        If iGetData = 1 Then
-                            ScriptGetData()
-                        End If
-                    End If
-                Loop
-                ' This is reached only when the loop ends without an exception. After a logged error,
-                ' this method does not turn the watchers and the two timers back on. Stopping and
-                ' starting a System.Timers.Timer restarts its interval, so each pass pushes the next
-                ' GetData and force-execution tick a full interval away.
-                StartWatchFolders()
+                    Loop
+                Finally
+                    ' Also reached after an exception, so the watchers and the two timers come back on
+                    ' unless the service has stopped. Stopping and starting a System.Timers.Timer
+                    ' restarts its interval, so each pass pushes the next GetData and force-execution
+                    ' tick a full interval away.
+                    If Not bStopped Then StartWatchFolders()
+                End Try
             End SyncLock
         Catch ex As Exception
             WriteTXTErrorFile("Error on '" + System.Reflection.MethodBase.GetCurrentMethod().Name + "': " + ex.ToString + strProcedure)

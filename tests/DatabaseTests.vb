@@ -101,6 +101,25 @@ Public Class DatabaseTests
         Assert.Equal({"L1|1", "L2|0"}, Service.Sql("SELECT SlideCode || '|' || TPIDAdded FROM Slides ORDER BY SlideCode"))
     End Sub
 
+    ''' <summary>
+    ''' With the bidirectional export off, nothing takes files from the bidi folder, so they must not
+    ''' keep the pass going: the start ends and messages are still imported.
+    ''' </summary>
+    <Fact>
+    Public Sub FileInTheBidiFolderWithBidiOffDoesNotHoldUpThePass()
+        Service.Configure("usetpid=1")
+        Service.Sql("UPDATE SuperULISAConfig SET ConfigValue = '0' WHERE ConfigKeyName = 'Bidirectional Active'")
+        Try
+            File.WriteAllText(Root & "FromTPID/x0001.xml", "<ulisa/>")
+            Assert.True(Threading.Tasks.Task.Run(AddressOf Service.Start).Wait(15000), "the start did not end")
+            Import("<add><case caseid=""C1""/></add>")
+            Assert.Equal({"C1"}, Service.Sql("SELECT CaseCode FROM Cases"))
+            Assert.Equal({"x0001.xml"}, Service.Files("FromTPID"))
+        Finally
+            Service.Sql("UPDATE SuperULISAConfig SET ConfigValue = '1' WHERE ConfigKeyName = 'Bidirectional Active'")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub GetListWritesTheListFileToTheLISFolder()
         Service.Configure("usetpid=1")

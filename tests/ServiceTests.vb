@@ -28,24 +28,55 @@ Public Class ServiceTests
         Assert.Contains("\Super ULISA.vbs" & vbTab & "Startup" & vbTab & Root & "Incoming/" & vbTab & Root & "ToLink/" & vbTab & Root & "FromLink/" & vbTab & vbTab, Service.ScriptLog())
     End Sub
 
+    ''' <summary>
+    ''' The stop comes while a pass is still busy with the files; once that pass ends, a new file
+    ''' must stay where it is.
+    ''' </summary>
     <Fact>
     Public Sub StopCallsTheStopScriptAndLogsIt()
         Service.Configure()
         Service.Start()
+        For i As Integer = 0 To 4
+            Service.Drop("Incoming", "m000" & i & ".xml", "<ulisa/>")
+        Next
+        Assert.True(ServiceFixture.WaitFor(Function() Service.DebugLog().Contains("Start executing pending")))
         Service.Stop()
         Assert.Contains(vbTab & "Stop" & vbTab & Root & "Incoming/", Service.ScriptLog())
         Assert.Contains("Stopped execution", Service.DebugLog())
+        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("Incoming").Length = 0))
+        Threading.Thread.Sleep(500)
+        Service.Drop("Incoming", "m0009.xml", "<ulisa/>")
+        Threading.Thread.Sleep(2000)
+        Assert.Equal({"m0009.xml"}, Service.Files("Incoming"))
     End Sub
 
+    <Theory>
+    <InlineData("xml")>
+    <InlineData("json")>
+    Public Sub IncomingFileIsArchivedForwardedAndRemoved(ByVal strExtension As String)
+        Service.Configure("parsefileextension=" & strExtension)
+        Service.Start()
+        Service.Drop("Incoming", "m0001." & strExtension, "<ulisa/>")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("ToLink").Length = 1))
+        Assert.Matches("^M0001-\d{14}\." & strExtension & "$", Service.Files("ToLink")(0))
+        Assert.Matches("^M0001-\d{14}\." & strExtension & "$", Assert.Single(Service.Files("Incoming/Original")))
+        Assert.Empty(Service.Files("Incoming"))
+    End Sub
+
+    ''' <summary>
+    ''' A pass that fails while the bidi folder is missing must leave the watchers on, so that the
+    ''' next file is handled once the folder is back.
+    ''' </summary>
     <Fact>
-    Public Sub IncomingFileIsArchivedForwardedAndRemoved()
+    Public Sub PassThatFailsOnAMissingFolderLeavesTheWatchersOn()
         Service.Configure()
         Service.Start()
+        Directory.Delete(Root & "FromLink")
         Service.Drop("Incoming", "m0001.xml", "<ulisa/>")
-        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("ToLink").Length = 1))
-        Assert.Matches("^M0001-\d{14}\.xml$", Service.Files("ToLink")(0))
-        Assert.Matches("^M0001-\d{14}\.xml$", Assert.Single(Service.Files("Incoming/Original")))
-        Assert.Empty(Service.Files("Incoming"))
+        Assert.True(ServiceFixture.WaitFor(Function() ServiceFixture.ReadText(Service.ServicePath & "SuperULISAError.log").Contains("Error on 'ProcessFiles'")))
+        Directory.CreateDirectory(Root & "FromLink")
+        Service.Drop("Incoming", "m0002.xml", "<ulisa/>")
+        Assert.True(ServiceFixture.WaitFor(Function() Service.Files("ToLink").Length = 2))
     End Sub
 
     <Fact>
