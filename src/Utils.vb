@@ -97,9 +97,7 @@ Module Utils
     Public Sub WriteTXTFile(ByVal strPath As String, ByVal strFile As String, ByVal arrText As ArrayList, Optional ByVal Append As Boolean = False)
 
         Dim iCount As Integer
-        Dim strFileLine As Object
         Dim aStream As StreamWriter
-        strFileLine = ""
 
         ' With Append False, an existing file is replaced. A failure while opening or writing the
         ' file reaches the caller; the stream is closed first.
@@ -134,8 +132,6 @@ Module Utils
     ''' <param name="strMessage">Debug message</param>
     Public Sub WriteTXTDebugFile(ByVal strMessage)
         Dim arrData As New ArrayList()
-        Dim strLock As Object
-        strLock = "Write.lck"
 
         ' Failures are swallowed, so debug logging never interrupts the caller.
         Try
@@ -184,10 +180,9 @@ Module Utils
     ''' <param name="strMessage">SQL command</param>
     Public Sub WriteSQLUpdateFile(ByVal strMessage)
         Dim strParameters As String
-        strParameters = " using strScriptFile '" & strMessage & "'"
+        strParameters = " using strMessage '" & strMessage & "'"
         Try
             Dim arrData As New ArrayList()
-            strParameters = " using strMessage " & "'" & strMessage & "'"
             arrData.Add(strMessage)
             ' Appends one line per call to the update file in the Posupdates folder under the
             ' program directory.
@@ -260,16 +255,16 @@ Module Utils
             iSuperULISAAddRecord = 1
 
             ' 5 minutes in milliseconds: 5 × 60 × 1000 = 300000, stored as text.
-            strIntervalForceExecution = 5 * CDbl(60) * CDbl(1000)
+            strIntervalForceExecution = 5 * 60 * 1000
 
             ' Minutes become milliseconds with a 2-minute floor. "10" gives 600000, and "1" or "2"
             ' gives 120000. A non-numeric value is left as it was read.
             If IsNumeric(strIntervalGetData) = True Then
                 'Converts the interval from minutes to milliseconds (at least 2 minutes)
-                If CDbl(strIntervalGetData) > CDbl(2) Then
-                    strIntervalGetData = CDbl(strIntervalGetData) * CDbl(60) * CDbl(1000)
+                If CDbl(strIntervalGetData) > 2 Then
+                    strIntervalGetData = CDbl(strIntervalGetData) * 60 * 1000
                 Else
-                    strIntervalGetData = CDbl(2) * CDbl(60) * CDbl(1000)
+                    strIntervalGetData = 2 * 60 * 1000
                 End If
             End If
 
@@ -316,14 +311,11 @@ Module Utils
     Public Sub ExecuteScript(ByVal strScriptFile As String, ByVal strParameters As String)
 
         Dim strProcessInfo As String
-        Dim strTempProcess As String
 
         strProcessInfo = " using strScriptFile '" & strScriptFile & "', strParameters '" & strParameters & "'"
 
         Try
             Dim oProcUpdate As New Process
-            'Created Process 
-            strTempProcess = Environment.SystemDirectory & "\WScript.exe " & strScriptFile
 
             'Start wscript process
             oProcUpdate.StartInfo.Arguments = Chr(34) & strScriptFile & Chr(34) & " " & strParameters
@@ -472,15 +464,13 @@ Module Utils
         strParameters = " using iSeqID '" & iSeqID & "'"
         ConvertToString = ""
         Try
-            Dim iI As Object
-            Dim iJ As Object
-            iI = 26
+            Dim iFirstLetter As Object
             ' Codes use 64 as the offset to "A". 1 gives "A", 26 gives "Z", 27 gives "AA", 52
             ' gives "AZ", and 53 gives "BA".
-            iJ = Int((iSeqID - 1) / iI)
+            iFirstLetter = Int((iSeqID - 1) / 26)
 
-            If (iJ > 0) Then
-                ConvertToString = Chr(iJ + 64) & Chr((iSeqID - (iI * iJ)) + 64)
+            If (iFirstLetter > 0) Then
+                ConvertToString = Chr(iFirstLetter + 64) & Chr((iSeqID - (26 * iFirstLetter)) + 64)
             Else
                 ConvertToString = Chr(iSeqID + 64)
             End If
