@@ -12,7 +12,6 @@ Module SQLModule
     Private myConn As SqlConnection
     Private myCmd As SqlCommand
     Private myReader As SqlDataReader
-    Dim results As String
     ''' <summary>
     ''' Builds the connection string from the global database, server, user and password settings on
     ''' every open, so changes to those globals apply to the next call.
@@ -497,7 +496,7 @@ Module SQLModule
     Public Sub ExecuteSQLStatementFromFile(ByVal strFilePath As String)
 
         Dim strDebugInfo As String = " using strFilePath '" & strFilePath & "'"
-        Dim myString As ArrayList
+        Dim arrStatements As ArrayList
         Dim bNewFile As Boolean
         Dim iModRows As Integer
         Dim strFileName As String
@@ -505,27 +504,27 @@ Module SQLModule
 
         Try
 
-            myString = New ArrayList
+            arrStatements = New ArrayList
             ' Example: strFilePath "C:\In\order12.xml" gives "ORDER12.XML" and then "ORDER12.UPD".
             ' Upper-casing first lets the ".XML" replace match the extension whatever its letter
             ' case.
             strFileName = UCase(My.Computer.FileSystem.GetFileInfo(strFilePath).Name)
             strFileName = Replace(strFileName, ".XML", ".UPD")
-            ' After this call, each entry in myString is run below as its own command against the
-            ' database.
-            GetInfoFromTXTFile(strSQLUpdatePath, strFileName, myString)
+            ' After this call, each entry in arrStatements is run below as its own command against
+            ' the database.
+            GetInfoFromTXTFile(strSQLUpdatePath, strFileName, arrStatements)
 
             bNewFile = True
 
             ' With an empty list no statement runs and bNewFile stays True, so the file is still
             ' renamed.
-            For intCnt As Integer = 0 To myString.Count - 1
+            For intCnt As Integer = 0 To arrStatements.Count - 1
                 ' Each statement gets a fresh connection and no transaction is opened here. If a
                 ' later statement fails, the earlier ones stay applied.
                 OpenConnection()
 
                 myCmd = myConn.CreateCommand
-                myCmd.CommandText = myString(intCnt)
+                myCmd.CommandText = arrStatements(intCnt)
 
                 iModRows = myCmd.ExecuteNonQuery
 
@@ -533,13 +532,13 @@ Module SQLModule
                 ' So only a zero-row result on a text containing "UPDATE" clears bNewFile. The
                 ' test is a substring match on the whole upper-cased statement, so any text
                 ' containing that word counts.
-                If (iModRows = 0 And InStr(UCase(myString(intCnt)), "UPDATE") > 0) Then
+                If (iModRows = 0 And InStr(UCase(arrStatements(intCnt)), "UPDATE") > 0) Then
                     bNewFile = False
                 End If
 
                 CloseConnection()
 
-                If (iDebug = 1) Then WriteTXTDebugFile("Executed  '" & myString(intCnt) & "' affecting " & iModRows & " lines")
+                If (iDebug = 1) Then WriteTXTDebugFile("Executed  '" & arrStatements(intCnt) & "' affecting " & iModRows & " lines")
             Next
 
             ' The .UPD file is renamed only when every UPDATE statement touched at least one row.
