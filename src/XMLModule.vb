@@ -48,10 +48,10 @@ Module XMLModule
 
     Public Sub ParseXMLIncomingFile(ByVal strFilePath As String)
         Dim strParameters As String = " using strFilePath '" & strFilePath & "'"
-        Dim objMove
+        Dim strErrorPath As String
 
         ' The error folder sits under the incoming path and is created when first needed.
-        objMove = strIncomingPath & "\Errors\"
+        strErrorPath = strIncomingPath & "\Errors\"
 
         ' GetFileInfo does not need the file to exist, so this can run before the existence check.
         Dim strFilename As String = My.Computer.FileSystem.GetFileInfo(strFilePath).Name
@@ -85,16 +85,14 @@ Module XMLModule
             End If
 
             If objUlisaNode Is Nothing Then
-                If System.IO.Directory.Exists(objMove) = False Then System.IO.Directory.CreateDirectory(objMove)
+                If System.IO.Directory.Exists(strErrorPath) = False Then System.IO.Directory.CreateDirectory(strErrorPath)
                 WriteTXTDebugFile("File '" & strFilePath & "' does not have a root node (ulisa). File moved to errors folder.")
                 If File.Exists(strFilePath) = True Then
-                    File.Copy(strFilePath, objMove & strFilename, True)
+                    File.Copy(strFilePath, strErrorPath & strFilename, True)
                     File.Delete(strFilePath)
                 End If
                 Exit Sub '  Something wrong with XML file
             End If
-
-            Dim iNodeCount As Integer = 1
 
             ' Element names are compared case-insensitively, and unknown elements are ignored. An
             ' exception in any element, for example a missing attribute, jumps to the Catch, skips
@@ -166,12 +164,12 @@ Module XMLModule
             ' Only a file with at least one failing element is moved here. A successful file is
             ' left where it is.
             If bCorrectFile = False Then
-                If System.IO.Directory.Exists(objMove) = False Then System.IO.Directory.CreateDirectory(objMove)
+                If System.IO.Directory.Exists(strErrorPath) = False Then System.IO.Directory.CreateDirectory(strErrorPath)
                 WriteTXTDebugFile("File '" & strFilePath & "' processed with errors. File moved to errors folder.")
                 If File.Exists(strFilePath) = True Then
                     ' Copy with overwrite followed by Delete replaces any file of the same name
                     ' already in the error folder, where File.Move would throw.
-                    File.Copy(strFilePath, objMove & strFilename, True)
+                    File.Copy(strFilePath, strErrorPath & strFilename, True)
                     File.Delete(strFilePath)
                 End If
             End If
@@ -180,10 +178,10 @@ Module XMLModule
         Catch ex As Exception
             ' Load errors end up here as well. In that case nothing from the file was processed
             ' before it is moved.
-            If System.IO.Directory.Exists(objMove) = False Then System.IO.Directory.CreateDirectory(objMove)
+            If System.IO.Directory.Exists(strErrorPath) = False Then System.IO.Directory.CreateDirectory(strErrorPath)
             WriteTXTDebugFile("File '" & strFilePath & "' processed with errors. File moved to errors folder.")
             If File.Exists(strFilePath) = True Then
-                File.Copy(strFilePath, objMove & strFilename, True)
+                File.Copy(strFilePath, strErrorPath & strFilename, True)
                 File.Delete(strFilePath)
             End If
             WriteTXTErrorFile("Error on '" & System.Reflection.MethodBase.GetCurrentMethod().Name & "': " & ex.ToString & strParameters)
@@ -1121,7 +1119,6 @@ Module XMLModule
     ''' </summary>
     Public Function CheckIfTPIDSlideStatusFinished(ByVal strPath As String, ByVal strFile As String) As Boolean
         Dim objListNode As XmlNode
-        Dim strArgs As String = ""
         Try
             Dim doc As XmlDocument
             doc = New XmlDocument
