@@ -1,7 +1,6 @@
 Imports System.IO
 
 Public Class SuperULISA
-    Dim timerThread As System.Threading.Thread
     Dim TimerBiDirectional As New System.Timers.Timer
     Dim TimerGetData As New System.Timers.Timer
     Dim TimerForceExecution As New System.Timers.Timer
@@ -76,7 +75,7 @@ Public Class SuperULISA
             AddHandler TimerGetData.Elapsed, AddressOf TimerGetDataElapsed
             TimerGetData.Interval = strIntervalGetData
             TimerGetData.Enabled = (iGetData = 1)
-            AddHandler TimerForceExecution.Elapsed, AddressOf TimerForceExecutionElapse
+            AddHandler TimerForceExecution.Elapsed, AddressOf TimerForceExecutionElapsed
             TimerForceExecution.Interval = strIntervalForceExecution
             TimerForceExecution.Enabled = True
             AddHandler TimerBiDirectional.Elapsed, AddressOf TimerBiDirectionalElapsed
@@ -169,7 +168,7 @@ Public Class SuperULISA
     ''' <summary>
     ''' This periodic pass picks up files whose events were lost while the watchers were off.
     ''' </summary>
-    Private Sub TimerForceExecutionElapse(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+    Private Sub TimerForceExecutionElapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Dim strProcedure As String = ""
         Try
             WriteTXTDebugFile("Elapsed time, try to look for files...")
@@ -600,13 +599,13 @@ Public Class SuperULISA
     End Sub
     Private Sub ProcessPendingBidiFiles(ByVal strPath As String)
         Dim strProcedure As String = " using strPath '" + strPath + "'"
-        Dim strNumberOfFiles As Integer
+        Dim iNumberOfFiles As Integer
         Dim strFile As String
         Try
-            strNumberOfFiles = My.Computer.FileSystem.GetFiles(strPath).Count
-            If strNumberOfFiles > 0 Then
+            iNumberOfFiles = My.Computer.FileSystem.GetFiles(strPath).Count
+            If iNumberOfFiles > 0 Then
                 WriteTXTDebugFile("==========================================================")
-                WriteTXTDebugFile("Start executing " & strNumberOfFiles & " pending bidi files on " + strPath)
+                WriteTXTDebugFile("Start executing " & iNumberOfFiles & " pending bidi files on " + strPath)
                 For Each strFile In My.Computer.FileSystem.GetFiles(strPath)
                     strFile = My.Computer.FileSystem.GetFileInfo(strFile).Name
                     If Right(UCase(strFile), 4) = ".XML" Then
@@ -625,12 +624,12 @@ Public Class SuperULISA
     End Sub
     Private Sub ProcessPendingPosUpdateFiles(ByVal strPath As String)
         Dim strProcedure As String = " using strPath '" + strPath + "'"
-        Dim strNumberOfFiles As Integer
+        Dim iNumberOfFiles As Integer
         Dim strFile As String
         Try
-            strNumberOfFiles = My.Computer.FileSystem.GetFiles(strPath).Count
-            If strNumberOfFiles > 0 Then
-                WriteTXTDebugFile("Start executing " & strNumberOfFiles & " pending pos update files on " + strPath)
+            iNumberOfFiles = My.Computer.FileSystem.GetFiles(strPath).Count
+            If iNumberOfFiles > 0 Then
+                WriteTXTDebugFile("Start executing " & iNumberOfFiles & " pending pos update files on " + strPath)
                 For Each strFile In My.Computer.FileSystem.GetFiles(strPath)
                     strFile = My.Computer.FileSystem.GetFileInfo(strFile).Name
                     ' Only .UPD files are run as SQL statements; other files in the folder are
@@ -653,7 +652,7 @@ Public Class SuperULISA
     ''' &lt;yyyyMMddhhmmss&gt;-SuperULISADebug.log. A log that does not exist is skipped.
     ''' </summary>
     Private Sub BackupLogFiles()
-        Dim strLogFolder As Object
+        Dim strLogFolder As String
         Dim strLogFile As String
         strLogFolder = strSuperULISAPath + "Logs\"
         If Not IO.Directory.Exists(strLogFolder) Then
